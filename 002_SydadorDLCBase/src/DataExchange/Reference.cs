@@ -1,0 +1,18 @@
+namespace Sydador.DLC.Base.DataExchange
+{
+    using System.Xml.Serialization;
+    using System.Web.Services.Protocols;
+    using System.Web.Services;
+
+    /// <remarks/>
+    [System.CodeDom.Compiler.GeneratedCodeAttribute("wsdl", "2.0.50727.3038")]
+    public delegate void GetWiredCompletedEventHandler(object sender, GetWiredCompletedEventArgs e);
+
+    /// <remarks/>
+    [System.CodeDom.Compiler.GeneratedCodeAttribute("wsdl", "2.0.50727.3038")]
+    public delegate void GetWiredParsCompletedEventHandler(object sender, GetWiredParsCompletedEventArgs e);
+
+    /// <remarks/>
+    [System.CodeDom.Compiler.GeneratedCodeAttribute("wsdl", "2.0.50727.3038")]
+    public delegate void RequestCompletedEventHandler(object sender, RequestCompletedEventArgs e);
+}

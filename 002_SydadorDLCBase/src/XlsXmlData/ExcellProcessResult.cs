@@ -1,0 +1,8 @@
+namespace Sydador.DLC.Base.XlsXmlData
+{
+    public struct ExcellProcessResult
+    {
+        public string Scheme;
+        public string Path;
+    }
+}
