@@ -671,9 +671,9 @@ Public Class CRMDataExchangeService
 
 	Private Sub DeleteLog()
 		Dim configPath As String = GetConfigPath()
-		' 17 is the length of "WelveZa.config", so the log is written next to the main
+		' 14 is the length of "WelveZa.config", so the log is written next to the main
 		' config file.
-		configPath = Left(configPath, configPath.Length - 17) + "MI1C.log"
+		configPath = Left(configPath, configPath.Length - 14) + "MI1C.log"
 
 		If File.Exists(configPath + ".bak") Then File.Delete(configPath + ".bak")
 		If File.Exists(configPath) Then File.Move(configPath, configPath + ".bak")
@@ -682,7 +682,7 @@ Public Class CRMDataExchangeService
 
 	Private Sub WriteLog(ByVal logMessage As String, Optional ByVal isError As Boolean = False)
 		Dim configPath As String = GetConfigPath()
-		configPath = Left(configPath, configPath.Length - 17) + "MI1C.log"
+		configPath = Left(configPath, configPath.Length - 14) + "MI1C.log"
 
 		' Opens and closes the file for every message, appending in windows-1251 for the
 		' Cyrillic text.
