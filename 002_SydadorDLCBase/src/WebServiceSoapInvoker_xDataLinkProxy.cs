@@ -1,5 +1,7 @@
 // Этот исходный код был создан с помощью wsdl, версия=2.0.50727.3038.
 
+using Sydador.DLC.Base.DataExchange;
+
 /// <remarks/>
 [System.CodeDom.Compiler.GeneratedCodeAttribute("wsdl", "2.0.50727.3038")]
 public delegate void GetWiredCompletedEventHandler(object sender, GetWiredCompletedEventArgs e);

@@ -24,6 +24,7 @@ namespace Sydador.DLC.Base.Common
         /// <summary>
         /// Ошибки от которых схема аварийно завершается
         /// </summary>
-        FatalError
+        FatalError,
+        Critical = FatalError
     }
 }

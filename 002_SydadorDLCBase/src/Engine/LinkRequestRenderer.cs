@@ -128,7 +128,10 @@ namespace Sydador.DLC.Base.Engine
                 _inMetadata = true;
 
             if (xreader.NodeType == XmlNodeType.EndElement && xreader.Name == "metadata")
+            {
                 _inMetadata = false;
+                return;
+            }
 
             if (_inMetadata)
                 return;

@@ -104,7 +104,8 @@ namespace Sydador.DLC.Base.Engine
             }
             //Если явный прямой доступ в Интернет
             _trace.Show("Using direct connection");
-            return null;
+            // An empty proxy sends the request directly; null would leave the system proxy on.
+            return new WebProxy();
         }
 
         private WebRequest GetHttpRequest()

@@ -1,6 +1,7 @@
 using System.IO;
 using System.Net;
 using Sydador.DLC.Base.Common;
+using Sydador.DLC.Base.DataExchange;
 
 namespace Sydador.DLC.Base.Engine
 {
@@ -9,7 +10,7 @@ namespace Sydador.DLC.Base.Engine
         private readonly ExchangeParams _pars;
         private readonly TraceHelper _trace;
         private readonly IRequestRenderer _requestRenderer;
-        private readonly xDataLinkSoapProxy _soapProxy;
+        private readonly xDataLinkClient _soapProxy;
 
         public WebServiceSoapInvoker(ExchangeParams pars, TraceHelper trace, IRequestRenderer requestRenderer)
         {
@@ -17,7 +18,7 @@ namespace Sydador.DLC.Base.Engine
             _trace = trace;
             _requestRenderer = requestRenderer;
 
-            _soapProxy = new xDataLinkSoapProxy();
+            _soapProxy = _pars.UseCompression ? new xDataLinkClientCompress(_pars.WebServiceUrl) : new xDataLinkClient(_pars.WebServiceUrl);
             ConfigureSoapProxy();
         }
 
@@ -74,7 +75,8 @@ namespace Sydador.DLC.Base.Engine
             }
             //Если явный прямой доступ в Интернет
             _trace.Show("Using direct connection");
-            return null;
+            // An empty proxy sends the request directly; null would leave the system proxy on.
+            return new WebProxy();
         }
     }
 }
