@@ -346,7 +346,7 @@ Public Class WelveZa
         If (objNode Is Nothing) Then
             Return ""
         Else
-            Return objNode.Attributes.Item("url").Value.Trim()
+            Return objNode.Attributes("url").Value.Trim()
         End If
 
     End Function
@@ -361,7 +361,7 @@ Public Class WelveZa
                 ' Each service adds three quoted fields, id, url and password, joined by commas.
                 ' Services a and b give "a","u1","p1","b","u2","p2". Every service element needs
                 ' all three attributes.
-                strUrl = strUrl + IIf(strUrl = "", strUrl, ",") + """" + objNode.Attributes.Item("id").Value + """,""" + objNode.Attributes.Item("url").Value + """,""" + objNode.Attributes.Item("password").Value + """"
+                strUrl = strUrl + IIf(strUrl = "", strUrl, ",") + """" + objNode.Attributes("id").Value + """,""" + objNode.Attributes("url").Value + """,""" + objNode.Attributes("password").Value + """"
             Next
         Catch exc As Exception
             ' On an error the string built so far is returned.
@@ -404,8 +404,8 @@ Public Class WelveZa
                 obj.SelectSingleNode("//datalinkservices").AppendChild(objNode)
             Else
                 ' An existing service is expected to carry url and password attributes.
-                objNode.Attributes.Item("url").Value = Wrap(url)
-                objNode.Attributes.Item("password").Value = Wrap(password)
+                objNode.Attributes("url").Value = Wrap(url)
+                objNode.Attributes("password").Value = Wrap(password)
             End If
             obj.Save(strConfigPath)
         Catch
@@ -428,7 +428,7 @@ Public Class WelveZa
         If (objNode Is Nothing) Then
             Return ""
         Else
-            Return objNode.Attributes.Item("value").Value.Trim()
+            Return objNode.Attributes("value").Value.Trim()
         End If
 
     End Function
@@ -446,7 +446,7 @@ Public Class WelveZa
                 objNode.InnerXml = "<add key=""" + paramName + """ value=""" + paramValue + """ />"
                 obj.SelectSingleNode("//appSettings").AppendChild(objNode)
             Else
-                objNode.Attributes.Item("value").Value = paramValue.Trim()
+                objNode.Attributes("value").Value = paramValue.Trim()
             End If
             obj.Save(strConfigPath)
         Catch
@@ -490,22 +490,22 @@ Public Class WelveZa
 
                 obj.SelectSingleNode("//scheduleres").AppendChild(objNode)
             Else
-                objNode.Attributes.Item("schemeName").Value = Wrap(schemeName)
-                objNode.Attributes.Item("beginTime").Value = Wrap(beginTime)
-                objNode.Attributes.Item("endTime").Value = Wrap(endTime)
-                objNode.Attributes.Item("period").Value = Wrap(period)
-                objNode.Attributes.Item("periodUnit").Value = Wrap(periodUnit)
-                objNode.Attributes.Item("CRMDbId").Value = Wrap(crmDbId)
+                objNode.Attributes("schemeName").Value = Wrap(schemeName)
+                objNode.Attributes("beginTime").Value = Wrap(beginTime)
+                objNode.Attributes("endTime").Value = Wrap(endTime)
+                objNode.Attributes("period").Value = Wrap(period)
+                objNode.Attributes("periodUnit").Value = Wrap(periodUnit)
+                objNode.Attributes("CRMDbId").Value = Wrap(crmDbId)
 
-                ' Older entries may lack configId, and Attributes.Item returns Nothing for a
+                ' Older entries may lack configId, and Attributes(name) returns Nothing for a
                 ' missing attribute, so the attribute is added before the value is set.
-                If objNode.Attributes.Item("configId") Is Nothing Then
+                If objNode.Attributes("configId") Is Nothing Then
                     Dim atr As XmlAttribute = obj.CreateAttribute("configId")
                     atr.Value = ""
                     objNode.Attributes.Append(atr)
                 End If
 
-                objNode.Attributes.Item("configId").Value = Wrap(configId)
+                objNode.Attributes("configId").Value = Wrap(configId)
             End If
 
             ' Every successful write sets the updated flag on the container to 1, and nothing here
@@ -544,9 +544,9 @@ Public Class WelveZa
         obj.Load(GetConfigPathSchedule())
         For Each objNode In obj.SelectNodes("//schedulere")
             ' Each schedule adds seven quoted fields and leaves out configId.
-            strUrl = strUrl + IIf(strUrl = "", strUrl, ",") + """" + objNode.Attributes.Item("id").Value + """,""" + objNode.Attributes.Item("schemeName").Value + _
-            """,""" + objNode.Attributes.Item("beginTime").Value + """,""" + objNode.Attributes.Item("endTime").Value + """,""" + _
-            objNode.Attributes.Item("period").Value + """,""" + objNode.Attributes.Item("periodUnit").Value + """,""" + objNode.Attributes.Item("CRMDbId").Value + _
+            strUrl = strUrl + IIf(strUrl = "", strUrl, ",") + """" + objNode.Attributes("id").Value + """,""" + objNode.Attributes("schemeName").Value + _
+            """,""" + objNode.Attributes("beginTime").Value + """,""" + objNode.Attributes("endTime").Value + """,""" + _
+            objNode.Attributes("period").Value + """,""" + objNode.Attributes("periodUnit").Value + """,""" + objNode.Attributes("CRMDbId").Value + _
             """"
         Next
 
@@ -562,10 +562,10 @@ Public Class WelveZa
             ' Unlike GetConfigParamSchedulere, this adds configId as an eighth field, empty when
             ' absent. It also puts a space after the commas before CRMDbId and configId:
             ' "1","s","b","e","p","u", "db", "c".
-            strUrl = strUrl + IIf(strUrl = "", strUrl, ",") + """" + objNode.Attributes.Item("id").Value + """,""" + objNode.Attributes.Item("schemeName").Value + _
-            """,""" + objNode.Attributes.Item("beginTime").Value + """,""" + objNode.Attributes.Item("endTime").Value + """,""" + _
-            objNode.Attributes.Item("period").Value + """,""" + objNode.Attributes.Item("periodUnit").Value + """, """ + objNode.Attributes.Item("CRMDbId").Value + """, """ + _
-            If((objNode.Attributes.Item("configId") Is Nothing), """", objNode.Attributes.Item("configId").Value + """")
+            strUrl = strUrl + IIf(strUrl = "", strUrl, ",") + """" + objNode.Attributes("id").Value + """,""" + objNode.Attributes("schemeName").Value + _
+            """,""" + objNode.Attributes("beginTime").Value + """,""" + objNode.Attributes("endTime").Value + """,""" + _
+            objNode.Attributes("period").Value + """,""" + objNode.Attributes("periodUnit").Value + """, """ + objNode.Attributes("CRMDbId").Value + """, """ + _
+            If((objNode.Attributes("configId") Is Nothing), """", objNode.Attributes("configId").Value + """")
         Next
 
         Return strUrl
