@@ -167,12 +167,25 @@ namespace DLCTests
             using (Process server = Process.Start(new ProcessStartInfo("openssl", "s_server -tls1_2 -www -cert cert.pem -key key.pem -accept " + port)
             { WorkingDirectory = dlc.Dir, UseShellExecute = false, RedirectStandardOutput = true }))
             {
-                Thread.Sleep(1000);
+                for (int wait = 0; wait < 100 && !Accepts(port); wait++) Thread.Sleep(100);
                 dlc.Run("-url", "https://127.0.0.1:" + port + "/xDataLink.asmx", "-in", dlc.Request("r.xml", "S", "load"), "-ssldiag", "-timeout", "1");
                 server.Kill();
             }
 
             Assert.Contains("Available SSL versions: TLSv1.2" + System.Environment.NewLine, dlc.Error);
+        }
+
+        static bool Accepts(int port)
+        {
+            try
+            {
+                new TcpClient("127.0.0.1", port).Close();
+                return true;
+            }
+            catch (SocketException)
+            {
+                return false;
+            }
         }
 
         [Fact]

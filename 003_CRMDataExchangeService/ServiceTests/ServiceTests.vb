@@ -22,9 +22,11 @@ Public Class ServiceTests
         Return String.Format("<schedulere id=""{0}"" schemeName=""{1}"" beginTime=""{2:hh\:mm}"" endTime=""{3}"" period=""{4}"" periodUnit=""{5}"" CRMDbId=""db{0}"" configId=""{6}"" />", id, scheme, beginTime, endTime, period, periodUnit, configId)
     End Function
 
-    ''' <summary>The current minute as the schedules round it, away from the half minute where rounding flips.</summary>
+    ''' <summary>The current minute as the schedules round it, away from the half minute where rounding flips and from 24:00.</summary>
     Private Shared Function ThisMinute() As TimeSpan
-        If Math.Abs(Now.Second + Now.Millisecond / 1000.0 - 30) < 1 Then Thread.Sleep(2000)
+        While Math.Abs(Now.Second + Now.Millisecond / 1000.0 - 30) < 1 OrElse Now.TimeOfDay.TotalMinutes > 1439.4
+            Thread.Sleep(500)
+        End While
         Return New TimeSpan(0, CInt(Now.TimeOfDay.TotalMinutes), 0)
     End Function
 

@@ -108,7 +108,9 @@ Public Class WelveZaTests
 
     <Fact>
     Public Sub ServiceRunsAScheduleWrittenHere()
-        If Math.Abs(Now.Second + Now.Millisecond / 1000.0 - 30) < 1 Then Thread.Sleep(2000)
+        While Math.Abs(Now.Second + Now.Millisecond / 1000.0 - 30) < 1 OrElse Now.TimeOfDay.TotalMinutes > 1439.4
+            Thread.Sleep(500)
+        End While
         Dim minute As New TimeSpan(0, CInt(Now.TimeOfDay.TotalMinutes), 0)
         component.SetConfigParamSchedulereEx("1", "Goods", minute.ToString("hh\:mm"), "", "", "min", "db1", "")
 
