@@ -31,7 +31,9 @@ Public Class CRMDes
     ''' proxy.
     ''' </summary>
     Public Function DoExchange(ByVal xml As String, ByVal url As String) As String
-        Dim client As New crmss.xDataLink(url, GetSetting("ProxyAddress"), CInt(Val(GetSetting("Port"))), "", "")
+        Dim config As New XmlDocument()
+        config.Load(GetConfigPath())
+        Dim client As New crmss.xDataLink(url, GetSetting(config, "ProxyAddress"), CInt(Val(GetSetting(config, "Port"))), "", "")
         Return client.Request(xml)
     End Function
 
@@ -40,9 +42,7 @@ Public Class CRMDes
     End Function
 
     ''' <summary>The value of an appSettings key, or an empty string when it is absent.</summary>
-    Private Function GetSetting(ByVal key As String) As String
-        Dim config As New XmlDocument()
-        config.Load(GetConfigPath())
+    Private Shared Function GetSetting(ByVal config As XmlDocument, ByVal key As String) As String
         Dim node As XmlNode = config.SelectSingleNode("//configuration/appSettings/add[@key='" + key + "']")
         Return If(node Is Nothing, "", node.Attributes("value").Value.Trim())
     End Function
