@@ -1,5 +1,6 @@
 using System;
 using System.IO;
+using System.Net;
 using System.Text;
 using Sydador.DLC.Base.Common;
 using Sydador.DLC.Base.Engine;
@@ -9,17 +10,30 @@ namespace DLCTests
 {
     public class EngineTests
     {
-        [Fact]
-        public void RendererWritesTheHeaderAndSkipsTheInputsOwn()
+        [Theory]
+        [InlineData("<metadata><old/></metadata>")]
+        [InlineData("<metadata/>")]
+        public void RendererWritesTheHeaderAndSkipsTheInputsOwn(string metadata)
         {
             var header = new ExchangeHeaderDesription { User = "u", Passwd = "p", Server = "s", Name = "N", Request = "save", MetaData = "m & n" };
             var output = new MemoryStream();
 
             new LinkRequestRenderer(header).Render(new MemoryStream(Encoding.UTF8.GetBytes(
-                "<extdata user=\"x\"><metadata><old/></metadata><scheme name=\"old\"><row a=\"1\">v</row><row/></scheme></extdata>")), output, true);
+                "<extdata user=\"x\">" + metadata + "<scheme name=\"old\"><row a=\"1\">v</row><row/></scheme></extdata>")), output, true);
 
             Assert.Equal("XMLData=<extdata user=\"u\" server=\"s\" passwd=\"p\"><metadata>m &amp; n</metadata>" +
                 "<scheme name=\"N\" request=\"save\"><row a=\"1\">v</row><row /></scheme></extdata>", Encoding.UTF8.GetString(output.ToArray()));
+        }
+
+        [Fact]
+        public void PostLeavesSsl3Off()
+        {
+            var header = new ExchangeHeaderDesription { User = "u", Passwd = "p", Name = "Ssl", Request = "save" };
+            var pars = new ExchangeParams { WebServiceUrl = Dlc.Url, UseDefaultProxy = false };
+
+            new WebServicePostInvoker(pars, new TraceHelper(), new LinkRequestRenderer(header)).Send(new MemoryStream(Encoding.UTF8.GetBytes("<row/>")));
+
+            Assert.Equal((SecurityProtocolType)0, ServicePointManager.SecurityProtocol & SecurityProtocolType.Ssl3);
         }
 
         [Theory]

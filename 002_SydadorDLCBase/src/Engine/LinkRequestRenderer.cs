@@ -124,6 +124,10 @@ namespace Sydador.DLC.Base.Engine
             if (xreader.NodeType == XmlNodeType.EndElement && xreader.Name == "scheme")
                 return;
 
+            // An empty <metadata/> has no end tag that would clear the flag below.
+            if (xreader.IsStartElement("metadata") && xreader.IsEmptyElement)
+                return;
+
             if (xreader.IsStartElement("metadata"))
                 _inMetadata = true;
 

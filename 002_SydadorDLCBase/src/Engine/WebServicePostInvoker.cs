@@ -117,7 +117,6 @@ namespace Sydador.DLC.Base.Engine
             ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
                 | (SecurityProtocolType) SecurityProtocolTypeExtensions.Tls11
                 | (SecurityProtocolType) SecurityProtocolTypeExtensions.SystemDefault
-                | SecurityProtocolType.Ssl3
                 | SecurityProtocolType.Tls
                 ;
 
