@@ -4,6 +4,7 @@ using System.Data;
 using System.Globalization;
 using System.IO;
 using System.Linq;
+using System.Xml;
 using DocumentFormat.OpenXml;
 using DocumentFormat.OpenXml.Packaging;
 using DocumentFormat.OpenXml.Spreadsheet;
@@ -131,7 +132,8 @@ namespace Sydador.DLC.Base.ExcelExporterOXML
 							{
 								tableScheme = GetSchemeName(xmlColumnProperties.XPath);
 							}
-							columnNames.Add(tableColumn.Name);
+							// The header text may hold spaces; it is encoded into a valid element name.
+							columnNames.Add(XmlConvert.EncodeLocalName(tableColumn.Name));
 						}
 
 						SheetData sheetData = worksheetPart.Worksheet.Elements<SheetData>().First();
@@ -140,12 +142,12 @@ namespace Sydador.DLC.Base.ExcelExporterOXML
 						foreach (OpenXmlElement sheetDataRow in sheetData)
 						{
 							// A row counts if its first stored cell lies inside the table range,
-							// below the header row.
+							// below the header row. A row without cells does not count.
 							if (IsInTable(sheetDataRow.Descendants<Cell>().FirstOrDefault(), currentTable.Reference, true))
 							{
 								writer.WriteRow(tableScheme);
-								// Column positions count from the row's first stored cell, not
-								// from the table's left edge.
+								// Column positions count from the table's left edge, so a blank
+								// cell that is not stored shifts no value.
 								int firstColumn = Int32.MinValue;
 								foreach (Cell cell in sheetDataRow.Elements<Cell>())
 								{
@@ -154,7 +156,7 @@ namespace Sydador.DLC.Base.ExcelExporterOXML
 									int columnIndex = ConvertColumnNameToNumber(columnName);
 									if (firstColumn == Int32.MinValue)
 									{
-										firstColumn = columnIndex;
+										firstColumn = ConvertColumnNameToNumber(GetColumnName(currentTable.Reference));
 									}
 									int columnNumber = columnIndex - firstColumn;
 									// Cells past the last table column are dropped.
@@ -196,7 +198,8 @@ namespace Sydador.DLC.Base.ExcelExporterOXML
 		}
 
 		/// <summary>
-		/// Returns null for a missing cell or value. Unparsable numbers become "0".
+		/// Returns null for a missing cell or value. Numbers may carry an exponent; unparsable
+		/// ones become "0".
 		/// </summary>
 		static string GetCellValue(string[] sharedStringTable, CellFormats cellFormats, Cell cell)
 		{
@@ -217,7 +220,7 @@ namespace Sydador.DLC.Base.ExcelExporterOXML
 					if (cellFormat.NumberFormatId != null && cellFormat.NumberFormatId >= 0 && cellFormat.NumberFormatId <= 13)
 					{
 						decimal numberValue = 0m;
-						decimal.TryParse(cell.CellValue.Text, out numberValue);
+						decimal.TryParse(cell.CellValue.Text, NumberStyles.Float, CultureInfo.InvariantCulture, out numberValue);
 						value = numberValue.ToString();
 					}
 					else if (cellFormat.NumberFormatId != null && cellFormat.NumberFormatId >= 14 && cellFormat.NumberFormatId <= 22) //Дата
@@ -240,7 +243,7 @@ namespace Sydador.DLC.Base.ExcelExporterOXML
 					{
 						// Unstyled numbers use the invariant culture, unlike the styled branch.
 						decimal number;
-						decimal.TryParse(cell.CellValue.Text, out number);
+						decimal.TryParse(cell.CellValue.Text, NumberStyles.Float, CultureInfo.InvariantCulture, out number);
 						decimal d = number;
 						value = d.ToString(CultureInfo.InvariantCulture);
 					}
@@ -275,7 +278,7 @@ namespace Sydador.DLC.Base.ExcelExporterOXML
 					case CellValues.Number:
 						decimal number;
 
-						decimal.TryParse(cell.CellValue.Text, out number);
+						decimal.TryParse(cell.CellValue.Text, NumberStyles.Float, CultureInfo.InvariantCulture, out number);
 						decimal doubleValue = number;
 						value = doubleValue.ToString();
 						break;
@@ -321,6 +324,8 @@ namespace Sydador.DLC.Base.ExcelExporterOXML
 		static bool IsInTable(Cell testCell, String tableRef, bool headerRow)
 		{
 			bool tableFlag = false;
+			if (testCell == null)
+				return false;
 			Tuple<int, int> cellRef = ReturnCellReference(testCell.CellReference.ToString());
 			// Test to see if the referenced table is a range, be comparing each element
 			// and applying the bits that are coincidental

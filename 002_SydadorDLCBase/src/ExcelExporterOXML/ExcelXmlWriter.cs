@@ -32,10 +32,17 @@ namespace Sydador.DLC.Base.ExcelExporterOXML
 
 		private void Close()
 		{
-			_dataWriter.WriteEndElement();
-			_dataWriter.WriteEndDocument();
-			_dataWriter.Flush();
-			_dataWriter.Close();
+			// The writer is closed even when it is in error state and the end tags throw.
+			try
+			{
+				_dataWriter.WriteEndElement();
+				_dataWriter.WriteEndDocument();
+				_dataWriter.Flush();
+			}
+			finally
+			{
+				_dataWriter.Close();
+			}
 
 		}
 
