@@ -9,11 +9,11 @@ Public Class ServiceTests
         Return Path.Combine(folder, "WelveZa.config")
     End Function
 
-    ''' <summary>Writes the main WelveZa.config from the default one, with settings replaced and schedules added.</summary>
+    ''' <summary>Writes the main WelveZa.config from the default one, with settings replaced (Nothing drops one) and schedules added.</summary>
     Private Sub WriteConfig(ByVal file As String, ByVal schedules As String, ByVal ParamArray settings() As String)
         Dim text As String = System.IO.File.ReadAllText(Path.Combine(folder, "WelveZa.default.config"))
         For i As Integer = 0 To settings.Length - 1 Step 2
-            text = System.Text.RegularExpressions.Regex.Replace(text, "key=""" & settings(i) & """ value=""[^""]*""", "key=""" & settings(i) & """ value=""" & settings(i + 1) & """")
+            text = System.Text.RegularExpressions.Regex.Replace(text, "<add key=""" & settings(i) & """ value=""[^""]*"" />", If(settings(i + 1) Is Nothing, "", "<add key=""" & settings(i) & """ value=""" & settings(i + 1) & """ />"))
         Next
         System.IO.File.WriteAllText(file, text.Replace("<scheduleres updated=""1"" />", "<scheduleres updated=""1"">" & schedules & "</scheduleres>"))
     End Sub
@@ -73,16 +73,18 @@ Public Class ServiceTests
         If Directory.Exists(other) Then Directory.Delete(other, True)
         WriteConfig(ConfigFile(), Schedule(1, "Goods", minute, "") & Schedule(2, "Prices", minute, "") &
                     Schedule(3, "Later", minute.Add(TimeSpan.FromMinutes(5)), "") & Schedule(4, "Stock", minute, "", configId:="second"),
-                    "1CIBDir", "/srv/ib", "1CUserName", "u", "1CPassword", "p", "1CFormsDir", "/srv/forms")
+                    "1CIBDir", "/tmp", "1CUserName", "u", "1CPassword", "p", "1CFormsDir", "/srv/forms")
+        ' The second config names no file database, so it must not take the first one's.
+        WriteConfig(New CRMDataExchangeService.CRMDataExchangeService().GetConfigPath("second"), "", "1CIBDir", Nothing, "1CServer", "srv", "1CRef", "ref")
 
         Dim calls As String = OneCCalls(Sub() Call New CRMDataExchangeService.CRMDataExchangeService().MyTimer_Elapsed(Nothing, Nothing))
 
         Assert.Equal(String.Join(Environment.NewLine, {
-            "V83.Application.Connect(File=/srv/ib;Usr=u;Pwd=p)",
+            "V83.Application.Connect(File=/tmp;Usr=u;Pwd=p)",
             "V83.Application.ExternalDataProcessors.Create(/srv/forms\Exchange.epf, False)",
             "V83.Application.Test(""""Goods, db1, """",""""Prices, db2, """")",
             "V83.Application.Terminate()",
-            "V83.Application.Connect(Srvr=;Ref=;Usr=;Pwd=)",
+            "V83.Application.Connect(Srvr=srv;Ref=ref;Usr=;Pwd=)",
             "V83.Application.ExternalDataProcessors.Create(D:\CRMDES\Forms\Exchange.epf, False)",
             "V83.Application.Test(""""Stock, db4, second"""")",
             "V83.Application.Terminate()", ""}), calls)
@@ -90,7 +92,8 @@ Public Class ServiceTests
     End Sub
 
     <Theory>
-    <InlineData("8.3", "/srv/ib", "1", "V83.Application.Connect(File=/srv/ib;Usr=u;Pwd=p)")>
+    <InlineData("8.3", "/tmp", "1", "V83.Application.Connect(File=/tmp;Usr=u;Pwd=p)")>
+    <InlineData("8.3", Nothing, "0", "V83.Application.Connect(Srvr=srv;Ref=ref;Usr=u;Pwd=p)")>
     <InlineData("8.2", "", "1", "V82.Application.Connect(DBSrvr=srv;DB=ref;DBUID=su;DBPwd=sp;Usr=u;Pwd=p)")>
     <InlineData("8.1", "", "0", "V81.Application.Connect(Srvr=srv;Ref=ref;Usr=u;Pwd=p)")>
     <InlineData("8", "", "1", "V8.Application.Connect(SQLSrvr=srv;SQLDB=ref;SQLUID=su;SQLPwd=sp;Usr=u;Pwd=p)")>
@@ -106,6 +109,19 @@ Public Class ServiceTests
 
         Assert.Contains(expected, calls)
         Assert.NotNull(trade)
+    End Sub
+
+    <Fact>
+    Public Sub FailedConnectIsShutDownSoTheNextOneConnects()
+        Dim service As New CRMDataExchangeService.CRMDataExchangeService()
+        WriteConfig(service.GetConfigPath("retry"), "", "1CIBDir", "/nonexistent/ib")
+        Assert.True(service.GetConfigById("retry"))
+        Dim trade As Object = Nothing
+        Assert.Contains("V83.Application.Terminate()", OneCCalls(Sub() Assert.False(service.OneC_Initialize(trade))))
+
+        WriteConfig(service.GetConfigPath("retry"), "", "1CIBDir", "/tmp")
+        Assert.True(service.GetConfigById("retry"))
+        Assert.Contains("V83.Application.Connect(File=/tmp;Usr=;Pwd=)", OneCCalls(Sub() Assert.True(service.OneC_Initialize(trade))))
     End Sub
 
     <Fact>

@@ -28,6 +28,7 @@ Public Class CRMDataExchangeService
 	Private writeSrvLog As Boolean = True
 	Private startedOneC_Initialize As Boolean = False
 	Private startTimeOneC As DateTime
+	Private ReadOnly tickLock As New Object
 
 #End Region
 
@@ -91,6 +92,10 @@ Public Class CRMDataExchangeService
 
 	Public Sub MyTimer_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs)
 
+		' A tick that comes while the previous one still runs is skipped, since both would use
+		' the same config fields, schedules and 1C session.
+		If Not Monitor.TryEnter(tickLock) Then Return
+
 		' Declared outside the loop so the Catch can shut down the session of the group that
 		' failed.
 		Dim trade As Object = Nothing
@@ -128,9 +133,10 @@ Public Class CRMDataExchangeService
 			OneC_ShutDown(trade)
 			GC.Collect()
 		Finally
-			' Timer ticks can overlap. Clearing the flag here stops one failed tick from
-			' blocking initialization on every later tick.
+			' Clearing the flag here stops one failed tick from blocking initialization on every
+			' later tick.
 			startedOneC_Initialize = False
+			Monitor.Exit(tickLock)
 		End Try
 
 
@@ -228,9 +234,8 @@ Public Class CRMDataExchangeService
 
 		Dim retryCount As Integer
 		' Uses `And`, not `AndAlso`, so OneC_Initialize is called even when retryCount reaches
-		' 5. That makes up to six attempts in total. An attempt returns False at once while
-		' startTimeOneC is set. Only OneC_ShutDown clears it, so after a failed 8.x connect
-		' the later attempts do not reconnect.
+		' 5. That makes up to six attempts in total. A failed attempt shuts its session down,
+		' so the next one connects again.
 		Do While (Not OneC_Initialize(trade)) And retryCount < 5
 			GC.Collect()
 			retryCount += 1
@@ -295,7 +300,7 @@ Public Class CRMDataExchangeService
 		End If
 
 		' A non-MinValue startTimeOneC marks an open session. OneC_ShutDown is the only place
-		' that resets it.
+		' that resets it; a failed connect calls it too.
 		If startTimeOneC <> DateTime.MinValue Then
 			If writeSrvLog Then WriteLog("1C уже запущена")
 			Return False
@@ -332,8 +337,8 @@ Public Class CRMDataExchangeService
 					Result = True
 					If writeSrvLog Then WriteLog("OneC_Initialize выполнена")
 				Catch exp As Exception
-					trade = Nothing
 					If writeSrvLog Then WriteLog("OneC_Initialize - " + exp.Message, True)
+					OneC_ShutDown(trade)
 				Finally
 					startedOneC_Initialize = False
 				End Try
@@ -362,8 +367,8 @@ Public Class CRMDataExchangeService
 					Result = True
 					If writeSrvLog Then WriteLog("OneC_Initialize выполнена")
 				Catch exp As Exception
-					trade = Nothing
 					If writeSrvLog Then WriteLog("OneC_Initialize - " + exp.Message, True)
+					OneC_ShutDown(trade)
 				Finally
 					startedOneC_Initialize = False
 				End Try
@@ -389,8 +394,8 @@ Public Class CRMDataExchangeService
 					Result = True
 					If writeSrvLog Then WriteLog("OneC_Initialize выполнена")
 				Catch exp As Exception
-					trade = Nothing
 					If writeSrvLog Then WriteLog("OneC_Initialize - " + exp.Message, True)
+					OneC_ShutDown(trade)
 				Finally
 					startedOneC_Initialize = False
 				End Try
@@ -420,8 +425,8 @@ Public Class CRMDataExchangeService
 					Result = True
 					If writeSrvLog Then WriteLog("OneC_Initialize выполнена")
 				Catch exp As Exception
-					trade = Nothing
 					If writeSrvLog Then WriteLog("OneC_Initialize - " + exp.Message, True)
+					OneC_ShutDown(trade)
 				Finally
 					startedOneC_Initialize = False
 				End Try
@@ -446,7 +451,7 @@ Public Class CRMDataExchangeService
 					If writeSrvLog Then WriteLog("OneC_Initialize выполнена")
 				Catch exp As Exception
 					If writeSrvLog Then WriteLog("OneC_Initialize - " + exp.Message, True)
-					' Unlike the 8.x branches, this also resets startTimeOneC, so a retry can
+					' As in the 8.x branches, this also resets startTimeOneC, so a retry can
 					' start again.
 					OneC_ShutDown(trade)
 				Finally
@@ -528,8 +533,12 @@ Public Class CRMDataExchangeService
 				oneC_Version = "7" ' по умолчанию версия "7"
 			End If
 
-			' Optional keys that are absent leave the field with the value from the previously
-			' loaded config.
+			' Optional keys that are absent leave the field empty, not with the value from the
+			' previously loaded config.
+			oneC_Path = ""
+			oneC_SQLUserName = ""
+			oneC_SQLPassword = ""
+			oneC_IsSQL = ""
 			If (xml.SelectSingleNode("//configuration/appSettings/add[@key='1CIBDir']") IsNot Nothing) Then
 				oneC_Path = xml.SelectSingleNode("//configuration/appSettings/add[@key='1CIBDir']").Attributes("value").Value.Trim()
 			End If
@@ -576,6 +585,7 @@ Public Class CRMDataExchangeService
 				End If
 
 				xml.SelectSingleNode("//configuration/appSettings/add[@key='SettingsUpdated']").Attributes("value").Value = 0
+				xml.Save(configPath)
 			End If
 		Catch ex As Exception
 			WriteLog(ex.Message, True)

@@ -23,6 +23,7 @@ Imports System.Xml
             If srService.ServiceName = "CRMDataExchangeService" Then
                 If srService.CanStop Then
                     srService.Stop() ' stopped
+                    srService.WaitForStatus(ServiceControllerStatus.Stopped)
                     Exit For
                 Else
                     Exit For

@@ -3,6 +3,7 @@
 // as one line on standard output, so a run shows what the service asked of 1C.
 // CreateObject finds the classes by their ProgId; there is no COM here.
 using System;
+using System.IO;
 using System.Runtime.InteropServices;
 
 namespace OneC.Stub
@@ -26,9 +27,17 @@ namespace OneC.Stub
     {
         protected Application8(string progId) : base(progId) { }
 
+        /// <summary>Refuses a file infobase whose folder does not exist, as 1C does.</summary>
         public bool Connect(string connectionString)
         {
             Log("Connect", connectionString);
+            foreach (string part in connectionString.Split(';'))
+            {
+                if (part.StartsWith("File=") && !Directory.Exists(part.Substring(5).Trim('"')))
+                {
+                    throw new COMException("Infobase not found: " + part.Substring(5));
+                }
+            }
             return true;
         }
 
