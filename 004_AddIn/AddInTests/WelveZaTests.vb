@@ -27,6 +27,9 @@ Public Class WelveZaTests
         component.CallAsFunc(methodNum, result, New Object() {"crm", "http://crm.test/xDataLink.asmx", "pw"})
         Assert.Equal(1, result)
 
+        component.FindMethod("Unknown", methodNum)
+        Assert.Equal(-1, methodNum)
+
         component.FindMethod("GetVersion", methodNum)
         component.CallAsFunc(methodNum, result, New Object() {})
         Assert.Equal("1.1.75.0", result)
@@ -77,6 +80,9 @@ Public Class WelveZaTests
 
         Assert.Equal(1, component.DeleteLinkUrl("a"))
         Assert.Equal("""b"",""u2"",""p2""", component.GetLinkUrl())
+
+        Assert.Equal(1, component.SetLinkUrl("c", "http://crm.test/x.asmx?a=1&b=2", "p""w"))
+        Assert.EndsWith("""c"",""http://crm.test/x.asmx?a=1&b=2"",""p""w""", component.GetLinkUrl())
     End Sub
 
     <Fact>

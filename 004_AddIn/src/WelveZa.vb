@@ -54,14 +54,14 @@ Public Class WelveZa
 
     Public Sub FindMethod(<System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.BStr)> ByVal methodName As String, ByRef methodNum As Integer) Implements ILanguageExtender.FindMethod
 
-        ' A name not in the table gives Nothing, which converts to 0.
-        methodNum = nameToNumber.Item(methodName)
+        ' A name not in the table gives -1, the host's mark of an unknown method.
+        methodNum = If(nameToNumber.ContainsKey(methodName), nameToNumber.Item(methodName), -1)
 
     End Sub
 
     Public Sub FindProp(<System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.BStr)> ByVal propName As String, ByRef propNum As Integer) Implements ILanguageExtender.FindProp
 
-        propNum = propertyNameToNumber.Item(propName)
+        propNum = If(propertyNameToNumber.ContainsKey(propName), propertyNameToNumber.Item(propName), -1)
 
     End Sub
 
@@ -130,7 +130,7 @@ Public Class WelveZa
                         ' leaves registration incomplete.
                         nameToNumber.Add(mi.Name, intmi)
                         numberToParams.Add(intmi, mi.GetParameters().Length)
-                        If mi.ReturnType.ToString <> "Void" Then
+                        If mi.ReturnType.ToString <> "System.Void" Then
                             numberToRetVal.Add(intmi, True)
                         End If
 
@@ -156,7 +156,7 @@ Public Class WelveZa
             Next
 
             ' GetMethods and GetProperties list every public member of the class, inherited ones
-            ' included. GetNMethods and GetNProps count these arrays, not the registered numbers.
+            ' included. GetNMethods and GetNProps count the registered names instead.
             allMethodInfo = t.GetMethods()
             allPropertyInfo = t.GetProperties()
 
@@ -207,13 +207,13 @@ Public Class WelveZa
 
     Public Sub GetNMethods(ByRef pMethods As Integer) Implements ILanguageExtender.GetNMethods
 
-        pMethods = allMethodInfo.Length
+        pMethods = nameToNumber.Count
 
     End Sub
 
     Public Sub GetNProps(ByRef props As Integer) Implements ILanguageExtender.GetNProps
 
-        props = allPropertyInfo.Length
+        props = propertyNameToNumber.Count
 
     End Sub
 
@@ -397,10 +397,9 @@ Public Class WelveZa
             objNode = obj.SelectSingleNode("//configuration/datalinkservices/service[@id='" + id + "']")
             If (objNode Is Nothing) Then
                 ' A document fragment lets InnerXml parse the element text, and appending it moves
-                ' the new element into datalinkservices. The values go in as attribute text
-                ' without escaping, so they must not contain quotes, ampersands or angle brackets.
+                ' the new element into datalinkservices. The values are escaped as attribute text.
                 objNode = obj.CreateNode(XmlNodeType.DocumentFragment, "", "")
-                objNode.InnerXml = "<service id=""" + id + """ url=""" + Wrap(url) + """ " + "password=""" + Wrap(password) + """ />"
+                objNode.InnerXml = "<service id=""" + SecurityElement.Escape(id) + """ url=""" + SecurityElement.Escape(Wrap(url)) + """ " + "password=""" + SecurityElement.Escape(Wrap(password)) + """ />"
                 obj.SelectSingleNode("//datalinkservices").AppendChild(objNode)
             Else
                 ' An existing service is expected to carry url and password attributes.
@@ -416,8 +415,8 @@ Public Class WelveZa
     End Function
 
     Public  Function SetConfiguration(ByVal id As String) As Int32 Implements IMyComponent.SetConfiguration
-        ' The result is never assigned, so callers always receive 0.
         currentConfiguration = id
+        Return 1
     End Function
 
     'ConfigParam 
@@ -443,7 +442,7 @@ Public Class WelveZa
             objNode = obj.SelectSingleNode("//configuration/appSettings/add[@key='" + paramName + "']")
             If (objNode Is Nothing) Then
                 objNode = obj.CreateNode(XmlNodeType.DocumentFragment, "", "")
-                objNode.InnerXml = "<add key=""" + paramName + """ value=""" + paramValue + """ />"
+                objNode.InnerXml = "<add key=""" + SecurityElement.Escape(paramName) + """ value=""" + SecurityElement.Escape(paramValue) + """ />"
                 obj.SelectSingleNode("//appSettings").AppendChild(objNode)
             Else
                 objNode.Attributes("value").Value = paramValue.Trim()
@@ -482,10 +481,10 @@ Public Class WelveZa
             objNode = obj.SelectSingleNode("//schedulere[@id='" + id.Trim() + "']")
             If (objNode Is Nothing) Then
                 objNode = obj.CreateNode(XmlNodeType.DocumentFragment, "", "")
-                objNode.InnerXml = "<schedulere id=""" + Wrap(id) + """ " + "schemeName=""" + Wrap(schemeName) + """ " + _
-                "beginTime=""" + Wrap(beginTime) + """ endTime=""" + Wrap(endTime) + """ period=""" + Wrap(period) + """ " + _
-                "periodUnit=""" + Wrap(periodUnit) + """ " + "CRMDbId=""" + Wrap(crmDbId) + """ " + _
-                "configId=""" + Wrap(configId) + """ " + _
+                objNode.InnerXml = "<schedulere id=""" + SecurityElement.Escape(Wrap(id)) + """ " + "schemeName=""" + SecurityElement.Escape(Wrap(schemeName)) + """ " + _
+                "beginTime=""" + SecurityElement.Escape(Wrap(beginTime)) + """ endTime=""" + SecurityElement.Escape(Wrap(endTime)) + """ period=""" + SecurityElement.Escape(Wrap(period)) + """ " + _
+                "periodUnit=""" + SecurityElement.Escape(Wrap(periodUnit)) + """ " + "CRMDbId=""" + SecurityElement.Escape(Wrap(crmDbId)) + """ " + _
+                "configId=""" + SecurityElement.Escape(Wrap(configId)) + """ " + _
                 "/>"
 
                 obj.SelectSingleNode("//scheduleres").AppendChild(objNode)
