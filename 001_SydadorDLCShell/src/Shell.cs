@@ -98,12 +98,12 @@ namespace Sydador.DLC.Shell
 			{
 				// Expected failures show only their message; anything else falls to the next
 				// handler with the full stack trace.
-				_trace.Show(MessageLevel.Critical, "{0}", ex.Message);
+				_trace.Show(MessageLevel.FatalError, "{0}", ex.Message);
 				return 1;
 			}
 			catch (Exception ex)
 			{
-				_trace.Show(MessageLevel.Critical, "{0}", ex.ToString());
+				_trace.Show(MessageLevel.FatalError, "{0}", ex.ToString());
 				return 1;
 			}
 			finally

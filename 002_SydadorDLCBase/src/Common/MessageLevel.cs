@@ -24,7 +24,6 @@ namespace Sydador.DLC.Base.Common
         /// <summary>
         /// Ошибки от которых схема аварийно завершается
         /// </summary>
-        FatalError,
-        Critical = FatalError
+        FatalError
     }
 }
