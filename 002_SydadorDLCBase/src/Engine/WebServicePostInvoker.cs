@@ -1,7 +1,6 @@
 using System;
 using System.IO;
 using System.Net;
-using System.Security.Authentication;
 using Sydador.DLC.Base.Common;
 
 namespace Sydador.DLC.Base.Engine
@@ -115,8 +114,8 @@ namespace Sydador.DLC.Base.Engine
             ServicePointManager.CertificatePolicy = new CertPolicy();
             ServicePointManager.Expect100Continue = false;
             ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
-                | (SecurityProtocolType) SecurityProtocolTypeExtensions.Tls11
-                | (SecurityProtocolType) SecurityProtocolTypeExtensions.SystemDefault
+                | SecurityProtocolType.Tls11
+                | SecurityProtocolType.SystemDefault
                 | SecurityProtocolType.Tls
                 ;
 
@@ -174,21 +173,6 @@ namespace Sydador.DLC.Base.Engine
                 _trace.Show("Check failed: {0}", e.Message);
                 ServicePointManager.SecurityProtocol = savedProtocol;
             }
-        }
-
-
-        public static class SslProtocolsExtensions
-        {
-            public const SslProtocols Tls12 = (SslProtocols) 0x00000C00;
-            public const SslProtocols Tls11 = (SslProtocols) 0x00000300;
-        }
-
-        public static class SecurityProtocolTypeExtensions
-        {
-            public const SecurityProtocolType Tls12 = (SecurityProtocolType) 0x00000C00;
-            public const SecurityProtocolType Tls11 = (SecurityProtocolType) 0x00000300;
-            public const SecurityProtocolType SystemDefault = (SecurityProtocolType)0;
-
         }
     }
 }
