@@ -68,10 +68,10 @@ namespace Sydador.DLC.Base.ExcelExporterOXML
 			using (SpreadsheetDocument doc = SpreadsheetDocument.Open(fileName.FullName, false))
 			{
 				WorkbookPart workbookPart = doc.WorkbookPart;
-				// Шаг 1: Получение работающих таблиц в книге
+				// Получение работающих таблиц в книге
 				Workbook wb = workbookPart.Workbook;
 
-				// Шаг 2: Подготовка данных для загрузки строк для каждой таблицы 
+				// Подготовка данных для загрузки строк для каждой таблицы 
 				//Загрузка общей ТАБЛИЦЫ СТРОК (где хранятся строковые данные, используемые для обработанной книги)
 				string[] sharedStringTable = workbookPart.SharedStringTablePart.SharedStringTable.ChildElements.Select(e => e.InnerText).ToArray();
 				CellFormats cellFormats = workbookPart.WorkbookStylesPart.Stylesheet.CellFormats;
@@ -148,16 +148,12 @@ namespace Sydador.DLC.Base.ExcelExporterOXML
 								writer.WriteRow(tableScheme);
 								// Column positions count from the table's left edge, so a blank
 								// cell that is not stored shifts no value.
-								int firstColumn = Int32.MinValue;
+								int firstColumn = ConvertColumnNameToNumber(GetColumnName(currentTable.Reference));
 								foreach (Cell cell in sheetDataRow.Elements<Cell>())
 								{
 									string cellValue = GetCellValue(sharedStringTable, cellFormats, cell);
 									string columnName = GetColumnName(cell.CellReference);
 									int columnIndex = ConvertColumnNameToNumber(columnName);
-									if (firstColumn == Int32.MinValue)
-									{
-										firstColumn = ConvertColumnNameToNumber(GetColumnName(currentTable.Reference));
-									}
 									int columnNumber = columnIndex - firstColumn;
 									// Cells past the last table column are dropped.
 									if (columnNames.Count > columnNumber)
@@ -244,8 +240,7 @@ namespace Sydador.DLC.Base.ExcelExporterOXML
 						// Unstyled numbers use the invariant culture, unlike the styled branch.
 						decimal number;
 						decimal.TryParse(cell.CellValue.Text, NumberStyles.Float, CultureInfo.InvariantCulture, out number);
-						decimal d = number;
-						value = d.ToString(CultureInfo.InvariantCulture);
+						value = number.ToString(CultureInfo.InvariantCulture);
 					}
 
 				}
@@ -262,7 +257,7 @@ namespace Sydador.DLC.Base.ExcelExporterOXML
 						string stringValue = sharedStringTable[Convert.ToInt32(cell.CellValue.Text)];
 						if (stringValue != null)
 						{
-							value = (string)stringValue;
+							value = stringValue;
 						}
 						break;
 
@@ -273,14 +268,13 @@ namespace Sydador.DLC.Base.ExcelExporterOXML
 
 					case CellValues.Date:
 						DateTime dateValue = DateTime.FromOADate(Convert.ToDouble(cell.CellValue.Text));
-						value = (string)dateValue.ToString();
+						value = dateValue.ToString();
 						break;
 					case CellValues.Number:
 						decimal number;
 
 						decimal.TryParse(cell.CellValue.Text, NumberStyles.Float, CultureInfo.InvariantCulture, out number);
-						decimal doubleValue = number;
-						value = doubleValue.ToString();
+						value = number.ToString();
 						break;
 
 					default:
@@ -289,7 +283,7 @@ namespace Sydador.DLC.Base.ExcelExporterOXML
 							string stringValue2 = cell.CellValue.Text;
 							if (stringValue2 != null)
 							{
-								value = stringValue2.ToString();
+								value = stringValue2;
 							}
 						}
 						break;
@@ -306,7 +300,7 @@ namespace Sydador.DLC.Base.ExcelExporterOXML
 			int index = cellRef.IndexOfAny("0123456789".ToCharArray());
 			string reference = cellRef.Substring(0, index);
 			int row = int.Parse(cellRef.Substring(index));
-			return new Tuple<int, int>(TextToNumber(reference.ToString()), row);
+			return new Tuple<int, int>(TextToNumber(reference), row);
 		}
 
 		/// <summary>
