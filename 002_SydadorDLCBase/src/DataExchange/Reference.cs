@@ -1,3 +1,5 @@
+// Этот исходный код был создан с помощью wsdl, версия=2.0.50727.3038.
+
 namespace Sydador.DLC.Base.DataExchange
 {
     using System.Xml.Serialization;
