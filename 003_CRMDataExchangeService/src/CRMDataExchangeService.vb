@@ -153,8 +153,7 @@ Public Class CRMDataExchangeService
 					result = IIf(result = "", result, result + ",") + """""" + sched(i).SchemeName + ", " + sched(i).CrmDbId + ", " + sched(i).ConfigId + """"""
 				Next
 
-				Dim myResult As String = oneC_Version
-				Select Case myResult
+				Select Case oneC_Version
 
 					Case "8.3"
 						If writeSrvLog Then WriteLog("MyTimer_Elapsed - batch = ExternalProcessings.Create(""" + oneC_FormPath _
@@ -309,8 +308,7 @@ Public Class CRMDataExchangeService
 		startTimeOneC = Now
 		startedOneC_Initialize = True
 
-		Dim myResult As String = oneC_Version
-		Select Case myResult
+		Select Case oneC_Version
 
 			Case "8.3"
 
@@ -508,7 +506,7 @@ Public Class CRMDataExchangeService
 		Dim newsettings As XmlNode
 		Dim settingsUpdated As Boolean = True
 
-		Dim settingsWithouVariable As Boolean = False
+		Dim settingsWithoutVariable As Boolean = False
 
 		Dim configPath As String = GetConfigPath(databaseId)
 
@@ -517,7 +515,7 @@ Public Class CRMDataExchangeService
 
 			' A config without the SettingsUpdated key is treated as updated.
 			If xml.SelectSingleNode("//add[@key=""SettingsUpdated""]") Is Nothing Then
-				settingsWithouVariable = True
+				settingsWithoutVariable = True
 			ElseIf xml.SelectSingleNode("//add[@key=""SettingsUpdated""]").Attributes("value").Value = "0" Then
 				settingsUpdated = False
 			End If
@@ -576,7 +574,7 @@ Public Class CRMDataExchangeService
 				xml = New XmlDocument
 				xml.Load(configPath)
 
-				If settingsWithouVariable Then
+				If settingsWithoutVariable Then
 					'We need to create variable for next time. If we won't - the service will read setting every time
 					newsettings = xml.CreateNode(XmlNodeType.DocumentFragment, "", "")
 					newsettings.InnerXml = "<add key=""SettingsUpdated"" value=""0"" />"

@@ -8,7 +8,7 @@ Friend Class Schedulere
     Implements IComparable
 
 ' The condition to define a time in a day.
-    Public Sub New(ByVal id As Integer, ByVal schemeName As String, ByVal beginTime As String, ByVal crmDbId As String, ByVal cofigId As String)
+    Public Sub New(ByVal id As Integer, ByVal schemeName As String, ByVal beginTime As String, ByVal crmDbId As String, ByVal configId As String)
 
         ' Objects have to match to the method signature.
         _id = id
@@ -16,16 +16,16 @@ Friend Class Schedulere
         Me.SchemeName = schemeName
         ' The text is parsed as "hh:mm" and then rounded by the BeginTime setter.
         Me.BeginTime = StringToTimeSpan(beginTime)
-        _configId = cofigId
+        _configId = configId
     End Sub
-    Public Sub New(ByVal id As Integer, ByVal schemeName As String, ByVal beginTime As TimeSpan, ByVal crmDbId As String, ByVal cofigId As String)
+    Public Sub New(ByVal id As Integer, ByVal schemeName As String, ByVal beginTime As TimeSpan, ByVal crmDbId As String, ByVal configId As String)
 
         ' Objects have to match to the method signature.
         _id = id
         _crmDbId = crmDbId
         Me.SchemeName = schemeName
         Me.BeginTime = beginTime
-        _configId = cofigId
+        _configId = configId
     End Sub
     '  The ID of the schedulere
     Public ReadOnly Property Id() As Integer
@@ -168,18 +168,18 @@ Friend Class AdvansedSchedulere
     Inherits Schedulere
 
     ' The condition to define a time in a day.
-    Public Sub New(ByVal id As Integer, ByVal schemeName As String, ByVal beginTime As TimeSpan, ByVal endTime As TimeSpan, ByVal period As Integer, ByVal crmDbId As String, ByVal cofigId As String)
-        MyBase.New(id, schemeName, beginTime, crmDbId, cofigId)
+    Public Sub New(ByVal id As Integer, ByVal schemeName As String, ByVal beginTime As TimeSpan, ByVal endTime As TimeSpan, ByVal period As Integer, ByVal crmDbId As String, ByVal configId As String)
+        MyBase.New(id, schemeName, beginTime, crmDbId, configId)
 
         ' Objects have to match to the method signature.
         Me.Period = period
         Me.EndTime = endTime
     End Sub
 
-    Public Sub New(ByVal id As Integer, ByVal schemeName As String, ByVal beginTime As String, ByVal endTime As String, ByVal period As Integer, ByVal crmDbId As String, ByVal cofigId As String)
+    Public Sub New(ByVal id As Integer, ByVal schemeName As String, ByVal beginTime As String, ByVal endTime As String, ByVal period As Integer, ByVal crmDbId As String, ByVal configId As String)
         ' The string begin time is converted first because the base constructor is called with
         ' a TimeSpan.
-        MyBase.New(id, schemeName, StringToTimeSpan(beginTime), crmDbId, cofigId)
+        MyBase.New(id, schemeName, StringToTimeSpan(beginTime), crmDbId, configId)
 
         ' Objects have to match to the method signature.
         Me.Period = period
