@@ -96,7 +96,7 @@ Public Class WelveZa
         Try
 
             Dim t As System.Type
-            Dim intmi As Integer
+            Dim memberNumber As Integer
 
             nameToNumber = New Hashtable
             numberToName = New Hashtable
@@ -128,18 +128,18 @@ Public Class WelveZa
                         ' Hashtable.Add throws when the name is already present, as with two
                         ' interface methods of the same name. The empty Catch at the end then
                         ' leaves registration incomplete.
-                        nameToNumber.Add(mi.Name, intmi)
-                        numberToParams.Add(intmi, mi.GetParameters().Length)
+                        nameToNumber.Add(mi.Name, memberNumber)
+                        numberToParams.Add(memberNumber, mi.GetParameters().Length)
                         If mi.ReturnType.ToString <> "System.Void" Then
-                            numberToRetVal.Add(intmi, True)
+                            numberToRetVal.Add(memberNumber, True)
                         End If
 
-                        intmi = intmi + 1
+                        memberNumber = memberNumber + 1
                     Next
 
                     For Each pi As System.Reflection.PropertyInfo In iface.GetProperties()
-                        propertyNameToNumber.Add(pi.Name, intmi)
-                        intmi = intmi + 1
+                        propertyNameToNumber.Add(pi.Name, memberNumber)
+                        memberNumber = memberNumber + 1
                     Next
 
 
@@ -539,35 +539,35 @@ Public Class WelveZa
     Public  Function GetConfigParamSchedulere() As String Implements IMyComponent.GetConfigParamSchedulere
         Dim obj As New XmlDataDocument()
         Dim objNode As XmlNode
-        Dim strUrl As String = ""
+        Dim strSchedules As String = ""
         obj.Load(GetConfigPathSchedule())
         For Each objNode In obj.SelectNodes("//schedulere")
             ' Each schedule adds seven quoted fields and leaves out configId.
-            strUrl = strUrl + IIf(strUrl = "", strUrl, ",") + """" + objNode.Attributes("id").Value + """,""" + objNode.Attributes("schemeName").Value + _
+            strSchedules = strSchedules + IIf(strSchedules = "", strSchedules, ",") + """" + objNode.Attributes("id").Value + """,""" + objNode.Attributes("schemeName").Value + _
             """,""" + objNode.Attributes("beginTime").Value + """,""" + objNode.Attributes("endTime").Value + """,""" + _
             objNode.Attributes("period").Value + """,""" + objNode.Attributes("periodUnit").Value + """,""" + objNode.Attributes("CRMDbId").Value + _
             """"
         Next
 
-        Return strUrl
+        Return strSchedules
     End Function
 
     Public  Function GetConfigParamSchedulereConfig() As String Implements IMyComponent.GetConfigParamSchedulereConfig
         Dim obj As New XmlDataDocument()
         Dim objNode As XmlNode
-        Dim strUrl As String = ""
+        Dim strSchedules As String = ""
         obj.Load(GetConfigPathSchedule())
         For Each objNode In obj.SelectNodes("//schedulere")
             ' Unlike GetConfigParamSchedulere, this adds configId as an eighth field, empty when
             ' absent. It also puts a space after the commas before CRMDbId and configId:
             ' "1","s","b","e","p","u", "db", "c".
-            strUrl = strUrl + IIf(strUrl = "", strUrl, ",") + """" + objNode.Attributes("id").Value + """,""" + objNode.Attributes("schemeName").Value + _
+            strSchedules = strSchedules + IIf(strSchedules = "", strSchedules, ",") + """" + objNode.Attributes("id").Value + """,""" + objNode.Attributes("schemeName").Value + _
             """,""" + objNode.Attributes("beginTime").Value + """,""" + objNode.Attributes("endTime").Value + """,""" + _
             objNode.Attributes("period").Value + """,""" + objNode.Attributes("periodUnit").Value + """, """ + objNode.Attributes("CRMDbId").Value + """, """ + _
             If((objNode.Attributes("configId") Is Nothing), """", objNode.Attributes("configId").Value + """")
         Next
 
-        Return strUrl
+        Return strSchedules
     End Function
 
     Public  Function DeleteConfigParamSchedulere(ByVal id As String) As Int32 Implements IMyComponent.DeleteConfigParamSchedulere
